@@ -302,3 +302,32 @@ Public Class ClassicLoopStart
   End Sub
 
 End Class
+
+Public Class ClassicLoopStartAttributes
+  Inherits Grasshopper.Kernel.Attributes.GH_ComponentAttributes
+
+  Public Sub New(ByVal owner As ClassicLoopStart)
+    MyBase.New(owner)
+  End Sub
+
+  ''' <summary>
+  ''' A double-click inside the body reruns the loop: the counter goes back to 0 and Clicked makes
+  ''' Loop End start its count again.
+  ''' </summary>
+  Public Overrides Function RespondToMouseDoubleClick(sender As Grasshopper.GUI.Canvas.GH_Canvas, e As Grasshopper.GUI.Canvas.GH_CanvasMouseEvent) As Grasshopper.GUI.Canvas.GH_ObjectResponse
+
+    If ContentBox.Contains(e.CanvasLocation) Then
+
+      Dim loopStart = DirectCast(Owner, ClassicLoopStart)
+      loopStart.Counter = 0
+      loopStart.Clicked = True
+      loopStart.ExpireSolution(True)
+      Return Grasshopper.GUI.Canvas.GH_ObjectResponse.Handled
+
+    End If
+
+    Return Grasshopper.GUI.Canvas.GH_ObjectResponse.Ignore
+
+  End Function
+
+End Class

@@ -89,7 +89,7 @@ Public Class loopEnd_OBSOLETE_01
 
     Public Overrides ReadOnly Property ComponentGuid As System.Guid
         Get
-            Return loopEnd
+            Return GuidsBase.Anemone01.loopEnd
         End Get
     End Property
 

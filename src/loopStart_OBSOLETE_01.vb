@@ -56,7 +56,7 @@ Public Class loopStart_OBSOLETE_01
 
     Public Shared ReadOnly Property LoopStartID As System.Guid
         Get
-            Return loopStart
+            Return GuidsBase.Anemone01.loopStart
         End Get
     End Property
 
