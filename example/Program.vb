@@ -14,6 +14,9 @@ Module Program
     Private ReadOnly ClassicLoopEnd As New Guid("15483310-2ce2-48c6-b803-9dee8cb7cc9b")
     Private ReadOnly FastLoopStart As New Guid("7cd2f235-466e-4d30-bd3c-3b9573ac7dda")
     Private ReadOnly FastLoopEnd As New Guid("4e5b891f-3e8d-4b3d-b677-996c63b3ac70")
+    Private ReadOnly RunLoop As New Guid("702f9bbb-eff2-4e01-ba87-73ba87b26dc3")
+    Private ReadOnly LoopInput As New Guid("35b0046f-7286-4163-b202-9be282c605ea")
+    Private ReadOnly LoopOutput As New Guid("211a35b9-f4fd-4cdb-b56d-ebad2f7bc496")
 
     Function Main(args As String()) As Integer
         Dim start = If(args.Length > 0, Double.Parse(args(0), CultureInfo.InvariantCulture), 1.0)
@@ -21,17 +24,17 @@ Module Program
 
         Dim info = Instances.ComponentServer.LoadAssembly(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Anemone.dll"))
         Console.WriteLine("Loaded {0} {1} ({2}), icon {3}x{4}", info.Name, info.Version, info.Id, info.Icon.Width, info.Icon.Height)
-        For Each id In {ClassicLoopStart, ClassicLoopEnd, FastLoopStart, FastLoopEnd}
+        For Each id In {ClassicLoopStart, ClassicLoopEnd, FastLoopStart, FastLoopEnd, RunLoop, LoopInput, LoopOutput}
             Console.WriteLine("Alias of {0}: {1}", Instances.ComponentServer.EmitObject(id).Name, Instances.ComponentServer.GetAlias(id))
         Next
 
-        Console.WriteLine("Classic Loop End, start {0}, repeat {1}: {2}", start, count, RunLoop(ClassicLoopStart, ClassicLoopEnd, start, count))
-        Console.WriteLine("Fast Loop End, start {0}, iterations {1}: {2}", start, count, RunLoop(FastLoopStart, FastLoopEnd, start, count))
+        Console.WriteLine("Classic Loop End, start {0}, repeat {1}: {2}", start, count, SolveLoop(ClassicLoopStart, ClassicLoopEnd, start, count))
+        Console.WriteLine("Fast Loop End, start {0}, iterations {1}: {2}", start, count, SolveLoop(FastLoopStart, FastLoopEnd, start, count))
         Return 0
     End Function
 
     ''' <summary>Loop Start (count, start) -> Addition (+1) -> Loop End, solved in a new document.</summary>
-    Private Function RunLoop(startId As Guid, endId As Guid, start As Double, count As Integer) As String
+    Private Function SolveLoop(startId As Guid, endId As Guid, start As Double, count As Integer) As String
         Dim document As New GH_Document
         Dim loopStart = DirectCast(Instances.ComponentServer.EmitObject(startId), GH_Component)
         Dim addition As New GH_AdditionComponent
