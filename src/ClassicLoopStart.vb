@@ -304,7 +304,7 @@ Public Class ClassicLoopStart
 End Class
 
 Public Class ClassicLoopStartAttributes
-  Inherits Grasshopper.Kernel.Attributes.GH_ComponentAttributes
+  Inherits GH_ComponentAttributes
 
   Public Sub New(ByVal owner As ClassicLoopStart)
     MyBase.New(owner)
@@ -314,7 +314,7 @@ Public Class ClassicLoopStartAttributes
   ''' A double-click inside the body reruns the loop: the counter goes back to 0 and Clicked makes
   ''' Loop End start its count again.
   ''' </summary>
-  Public Overrides Function RespondToMouseDoubleClick(sender As Grasshopper.GUI.Canvas.GH_Canvas, e As Grasshopper.GUI.Canvas.GH_CanvasMouseEvent) As Grasshopper.GUI.Canvas.GH_ObjectResponse
+  Public Overrides Function RespondToMouseDoubleClick(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
 
     If ContentBox.Contains(e.CanvasLocation) Then
 
@@ -322,11 +322,11 @@ Public Class ClassicLoopStartAttributes
       loopStart.Counter = 0
       loopStart.Clicked = True
       loopStart.ExpireSolution(True)
-      Return Grasshopper.GUI.Canvas.GH_ObjectResponse.Handled
+      Return GH_ObjectResponse.Handled
 
     End If
 
-    Return Grasshopper.GUI.Canvas.GH_ObjectResponse.Ignore
+    Return GH_ObjectResponse.Ignore
 
   End Function
 
