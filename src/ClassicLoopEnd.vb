@@ -387,6 +387,7 @@ Public Class ClassicLoopEnd
 
         ' This expiry drives the next pass. When Exit is true it is skipped and the loop ends
         ' early.
+        SetupInterruptIcon()
         ls.ExpireSolution(True)
 
       End If

@@ -23,4 +23,16 @@ Module GlobalSettings
             InterruptIcon.ShowBalloonTip(3000)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Pauses every classic Loop End in the open documents.
+    ''' </summary>
+    Private Sub InterruptIcon_DoubleClick(sender As Object, e As EventArgs) Handles InterruptIcon.DoubleClick
+        For Each document In Grasshopper.Instances.DocumentServer
+            For Each loopEnd In document.Objects.OfType(Of ClassicLoopEnd)()
+                loopEnd.pause = True
+                loopEnd.ExpireSolution(True)
+            Next
+        Next
+    End Sub
 End Module

@@ -1,30 +1,10 @@
 Imports Anemone
 Imports Grasshopper
 Imports Grasshopper.Kernel
-Imports Grasshopper.Kernel.Components
-Imports Grasshopper.Kernel.Parameters
 Imports Xunit
 
 Public Class LoopTests
     Private Shared ReadOnly Plugin As GH_AssemblyInfo = Instances.ComponentServer.LoadAssembly(GetType(ClassicLoopStart).Assembly.Location)
-
-    ''' <summary>Loop Start (count, start) -> Addition (+step) -> Loop End, solved; Loop End's items.</summary>
-    Private Shared Function RunLoop(loopStart As GH_Component, loopEnd As GH_Component, start As Double, count As Integer, stepValue As Double) As List(Of Double)
-        Dim document As New GH_Document
-        Dim addition As New GH_AdditionComponent
-        For Each obj In {loopStart, addition, loopEnd}
-            document.AddObject(obj)
-        Next
-        DirectCast(loopStart.Params.Input(0), Param_Integer).SetPersistentData(count)
-        DirectCast(loopStart.Params.Input.Last(), Param_GenericObject).SetPersistentData(start)
-        DirectCast(addition.Params.Input(1), Param_Number).SetPersistentData(stepValue)
-        loopEnd.Params.Input(0).AddSource(loopStart.Params.Output(0))
-        addition.Params.Input(0).AddSource(loopStart.Params.Output(2))
-        loopEnd.Params.Input(2).AddSource(addition.Params.Output(0))
-        document.NewSolution(False)
-        Dim data = DirectCast(loopEnd.Params.Output(0), Param_GenericObject).VolatileData
-        Return data.Paths.SelectMany(Function(p) data.Branch(p)).Select(Function(g) CDbl(g.RawValue)).ToList()
-    End Function
 
     <Fact>
     Public Sub PluginLoadDescribesItselfAndGivesAliasesWhereNoneIsSet()
@@ -44,11 +24,15 @@ Public Class LoopTests
 
     <Fact>
     Public Sub ClassicLoopRunsTheChainRepeatPlusOneTimes()
-        Assert.Equal({2.0 + 5 * 0.5}, RunLoop(New ClassicLoopStart, New ClassicLoopEnd, 2, 4, 0.5))
+        Dim loopEnd As New ClassicLoopEnd
+        Chain(New ClassicLoopStart, loopEnd, 2, 4, 0.5)
+        Assert.Equal("{0}: " & (2 + 5 * 0.5), Shown(loopEnd.Params.Output(0)))
     End Sub
 
     <Fact>
     Public Sub FastLoopRunsIterationsPlusOneRoundsInACopy()
-        Assert.Equal({-1.0 + 3 * 2}, RunLoop(New LoopStart, New LoopEnd, -1, 2, 2))
+        Dim loopEnd As New LoopEnd
+        Chain(New LoopStart, loopEnd, -1, 2, 2)
+        Assert.Equal("{0}: " & (-1 + 3 * 2), Shown(loopEnd.Params.Output(0)))
     End Sub
 End Class
