@@ -89,6 +89,19 @@ Module Host
         Return Not e.SuppressKeyPress
     End Function
 
+    ''' <summary>Answers the next dialog that opens, from a timer on this thread, as a user would.</summary>
+    Sub AnswerNextDialog(answer As Action(Of Form))
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick,
+            Sub()
+                Dim dialog = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal)
+                If dialog Is Nothing Then Return
+                timer.Dispose()
+                answer(dialog)
+            End Sub
+        timer.Start()
+    End Sub
+
     ''' <summary>Saved through the archive and opened again.</summary>
     Function Reopen(document As GH_Document) As GH_Document
         Dim saved As New GH_Archive
