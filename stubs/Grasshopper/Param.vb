@@ -180,7 +180,8 @@ Namespace Grasshopper.Kernel
                                 For Each source In m_sources.ToList()
                                     RemoveSource(source)
                                 Next
-                                ExpireSolution(True)
+                                ClearData()
+                                If OwnerComponent Is Nothing Then ExpireSolution(True) Else OwnerComponent.ExpireSolution(True)
                             End Sub, m_sources.Count > 0)
         End Sub
 #End Region
