@@ -195,8 +195,8 @@ Public Class loopStart_OBSOLETE_02
 	End Function
 	
 	Public Function CreateParameter(ByVal side As GH_ParameterSide, ByVal index As Integer) As IGH_Param Implements IGH_VariableParameterComponent.CreateParameter
-        ' Each data output sits one index below its input, so adding input i also adds output i.
-        Params.RegisterOutputParam(New Param_GenericObject(), index)
+        ' Each data output sits one index below its input, so adding input i also adds output i - 1.
+        Params.RegisterOutputParam(New Param_GenericObject(), index - 1)
 		Dim param As New Param_GenericObject
 		param.NickName = String.Empty
 		Return param

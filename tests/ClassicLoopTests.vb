@@ -74,7 +74,7 @@ Public Class ClassicLoopTests
         Click(buffer, "Multithreaded")
         Enter(buffer.Params.Input(1), 60)
         Wire(ls.Params.Output(2), buffer.Params.Input(0))
-        le.Params.Input(2).RemoveSource(le.Params.Input(2).Sources(0))
+        Wire(le.Params.Input(2).Sources(0), le.Params.Input(2), connect:=False)
         Wire(buffer.Params.Output(0), le.Params.Input(2))
         TypeTimeout(le, "20")
         document.NewSolution(False)

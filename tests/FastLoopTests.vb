@@ -49,7 +49,7 @@ Public Class FastLoopTests
         document.AddObject(buffer)
         Click(buffer, "Multithreaded")
         Enter(buffer.Params.Input(1), 100)
-        body.Params.Input(0).RemoveSource(ls.Params.Output(2))
+        Wire(ls.Params.Output(2), body.Params.Input(0), connect:=False)
         Wire(ls.Params.Output(2), buffer.Params.Input(0))
         TypeTimeout(le, "150")
         Wire(buffer.Params.Output(0), body.Params.Input(0))

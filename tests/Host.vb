@@ -13,15 +13,17 @@ Imports Grasshopper.Kernel.Components
 
 ''' <summary>What a user does in the host stand-in: place, wire, type, click, save and reopen.</summary>
 Module Host
-    ''' <summary>Loop Start (count, D0 start) -> Addition (+step) -> Loop End, in a new document, solved.</summary>
-    Function Chain(loopStart As GH_Component, loopEnd As GH_Component, start As Object, count As Integer, stepValue As Double) As GH_Document
+    ''' <summary>Loop Start (count, last input the start) -> Addition (+step) -> Loop End, in a new
+    ''' document, solved. The old loops keep count, start and data output at other places.</summary>
+    Function Chain(loopStart As GH_Component, loopEnd As GH_Component, start As Object, count As Integer, stepValue As Double,
+                   Optional countAt As Integer = 0, Optional startAt As Integer = -1, Optional dataAt As Integer = -1) As GH_Document
         Dim addition As New GH_AdditionComponent
         Dim document = Place(loopStart, addition, loopEnd)
-        Enter(loopStart.Params.Input(0), count)
-        Enter(loopStart.Params.Input.Last(), start)
+        Enter(loopStart.Params.Input(countAt), count)
+        Enter(loopStart.Params.Input(If(startAt < 0, loopStart.Params.Input.Count - 1, startAt)), start)
         Enter(addition.Params.Input(1), stepValue)
         Wire(loopStart.Params.Output(0), loopEnd.Params.Input(0))
-        Wire(loopStart.Params.Output.Last(), addition.Params.Input(0))
+        Wire(loopStart.Params.Output(If(dataAt < 0, loopStart.Params.Output.Count - 1, dataAt)), addition.Params.Input(0))
         Wire(addition.Params.Output(0), loopEnd.Params.Input.Last())
         document.NewSolution(False)
         Return document
@@ -35,9 +37,9 @@ Module Host
         Return document
     End Function
 
-    ''' <summary>A new wire expires its target, as on the canvas.</summary>
-    Sub Wire(source As IGH_Param, target As IGH_Param)
-        target.AddSource(source)
+    ''' <summary>A wire made, or removed, expires its target, as on the canvas.</summary>
+    Sub Wire(source As IGH_Param, target As IGH_Param, Optional connect As Boolean = True)
+        If connect Then target.AddSource(source) Else target.RemoveSource(source)
         target.ClearData()
         If target.Attributes.Parent Is Nothing Then target.ExpireSolution(True) Else target.Attributes.Parent.DocObject.ExpireSolution(True)
     End Sub

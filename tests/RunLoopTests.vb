@@ -36,7 +36,7 @@ Public Class RunLoopTests
             document.AddObject(buffer)
             Click(buffer, "Multithreaded")
             Enter(buffer.Params.Input(1), bufferMs)
-            output.Params.Input(2).RemoveSource(body.Params.Output(0))
+            Wire(body.Params.Output(0), output.Params.Input(2), connect:=False)
             Wire(body.Params.Output(0), buffer.Params.Input(0))
             Wire(buffer.Params.Output(0), output.Params.Input(2))
         End If

@@ -71,6 +71,8 @@ Namespace Grasshopper.Kernel.Types
             End If
             If target Is GetType(GH_Integer) Then Return New GH_Integer(Convert.ToInt32(raw, inv))
             If target Is GetType(GH_Number) Then Return New GH_Number(Convert.ToDouble(raw, inv))
+            Dim number As Double
+            If target Is GetType(GH_Boolean) AndAlso TypeOf raw Is String AndAlso Double.TryParse(raw, NumberStyles.Float, inv, number) Then Return New GH_Boolean(number <> 0)
             If target Is GetType(GH_Boolean) Then Return New GH_Boolean(Convert.ToBoolean(raw, inv))
             If target Is GetType(GH_String) Then Return New GH_String(Convert.ToString(raw, inv))
             If target.IsInstanceOfType(raw) Then Return raw
