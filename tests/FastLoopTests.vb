@@ -48,10 +48,10 @@ Public Class FastLoopTests
         Dim body = document.Objects.OfType(Of GH_AdditionComponent).Single()
         document.AddObject(buffer)
         Click(buffer, "Multithreaded")
-        Enter(buffer.Params.Input(1), 100)
+        Enter(buffer.Params.Input(1), 200)
         Wire(ls.Params.Output(2), body.Params.Input(0), connect:=False)
         Wire(ls.Params.Output(2), buffer.Params.Input(0))
-        TypeTimeout(le, "150")
+        TypeTimeout(le, "300")
         Wire(buffer.Params.Output(0), body.Params.Input(0))
 
         Assert.Equal(("{0}: 3", "Timeout value reached"), (Shown(le.Params.Output(0)), Warnings(le)))

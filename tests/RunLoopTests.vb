@@ -100,10 +100,10 @@ Public Class RunLoopTests
 
     <Fact>
     Public Sub TimeoutBoxTakesDigitsAndStopsTheRounds()
-        Dim runLoop = Placed(LoopFile("slow", bufferMs:=100), 5, 1)
+        Dim runLoop = Placed(LoopFile("slow", bufferMs:=200), 5, 1)
         Assert.True(KeyPasses(runLoop, Keys.D3) And KeyPasses(runLoop, Keys.NumPad0) And KeyPasses(runLoop, Keys.Back))
         Assert.False(KeyPasses(runLoop, Keys.Space) Or KeyPasses(runLoop, Keys.D3 Or Keys.Alt))
-        TypeTimeout(runLoop, "150")
+        TypeTimeout(runLoop, "300")
         runLoop.ExpireSolution(True)
         Assert.Equal(("{0}: 2", "Timeout value reached"), (Shown(runLoop.Params.Output(0)), Warnings(runLoop)))
 

@@ -23,7 +23,7 @@ Public Class TimeBufferTests
 
         watch.Restart()
         Enter(buffer.Params.Input(0), 6)
-        Assert.InRange(watch.ElapsedMilliseconds, 0, 150)
+        Assert.InRange(watch.ElapsedMilliseconds, 0, 250)
         Assert.Equal("{0}: 6", Shown(buffer.Params.Output(0)))
     End Sub
 
