@@ -196,5 +196,6 @@ Public Class ClassicLoopTests
         Assert.Equal(("Loop Paused", "Loop Paused"), (le.NickName, otherEnd.NickName))
         DoubleClick(ls)
         Assert.Equal("{0}: 4", Shown(le.Params.Output(0)))
+        icon.Visible = False
     End Sub
 End Class
