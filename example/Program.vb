@@ -30,6 +30,9 @@ Module Program
 
         Console.WriteLine("Classic Loop End, start {0}, repeat {1}: {2}", start, count, SolveLoop(ClassicLoopStart, ClassicLoopEnd, start, count))
         Console.WriteLine("Fast Loop End, start {0}, iterations {1}: {2}", start, count, SolveLoop(FastLoopStart, FastLoopEnd, start, count))
+        ' The classic loop showed the plug-in's safe-mode tray icon, which lives until the process
+        ' ends; under Mono its finalizer would reach for a display already closed, so it is dropped.
+        GC.SuppressFinalize(info.GetType().Assembly.GetType("Anemone.GlobalSettings").GetProperty("InterruptIcon").GetValue(Nothing))
         Return 0
     End Function
 

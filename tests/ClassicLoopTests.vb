@@ -8,7 +8,7 @@ Imports Xunit
 
 Public Class ClassicLoopTests
     Shared Sub New()
-        Instances.ComponentServer.LoadAssembly(GetType(ClassicLoopStart).Assembly.Location)
+        LoadPlugin()
     End Sub
 
     <Fact>
@@ -182,7 +182,7 @@ Public Class ClassicLoopTests
 
     <Fact>
     Public Sub SafeModeIconShowsWhileLoopingAndItsDoubleClickPausesEveryLoopEnd()
-        Dim icon = DirectCast(GetType(ClassicLoopEnd).Assembly.GetType("Anemone.GlobalSettings").GetProperty("InterruptIcon").GetValue(Nothing), NotifyIcon)
+        Dim icon = InterruptIcon()
         icon.Visible = False
         Dim ls As New ClassicLoopStart, le As New ClassicLoopEnd, otherEnd As New ClassicLoopEnd
         Dim other = Chain(New ClassicLoopStart, otherEnd, 1, 0, 1)
@@ -196,6 +196,5 @@ Public Class ClassicLoopTests
         Assert.Equal(("Loop Paused", "Loop Paused"), (le.NickName, otherEnd.NickName))
         DoubleClick(ls)
         Assert.Equal("{0}: 4", Shown(le.Params.Output(0)))
-        icon.Visible = False
     End Sub
 End Class

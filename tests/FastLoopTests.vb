@@ -7,7 +7,7 @@ Imports Xunit
 
 Public Class FastLoopTests
     Shared Sub New()
-        Instances.ComponentServer.LoadAssembly(GetType(LoopStart).Assembly.Location)
+        LoadPlugin()
     End Sub
 
     <Fact>

@@ -13,6 +13,17 @@ Imports Grasshopper.Kernel.Components
 
 ''' <summary>What a user does in the host stand-in: place, wire, type, click, save and reopen.</summary>
 Module Host
+    ''' <summary>Loads the plug-in into the host. Its safe-mode icon lives as long as the process,
+    ''' so its finalizer, which would talk to a display already closed at exit, is dropped.</summary>
+    Sub LoadPlugin()
+        Instances.ComponentServer.LoadAssembly(GetType(Anemone.ClassicLoopStart).Assembly.Location)
+        GC.SuppressFinalize(InterruptIcon())
+    End Sub
+
+    Function InterruptIcon() As NotifyIcon
+        Return GetType(Anemone.ClassicLoopStart).Assembly.GetType("Anemone.GlobalSettings").GetProperty("InterruptIcon").GetValue(Nothing)
+    End Function
+
     ''' <summary>Loop Start (count, last input the start) -> Addition (+step) -> Loop End, in a new
     ''' document, solved. The old loops keep count, start and data output at other places.</summary>
     Function Chain(loopStart As GH_Component, loopEnd As GH_Component, start As Object, count As Integer, stepValue As Double,

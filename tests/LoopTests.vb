@@ -4,7 +4,9 @@ Imports Grasshopper.Kernel
 Imports Xunit
 
 Public Class LoopTests
-    Private Shared ReadOnly Plugin As GH_AssemblyInfo = Instances.ComponentServer.LoadAssembly(GetType(ClassicLoopStart).Assembly.Location)
+    Shared Sub New()
+        LoadPlugin()
+    End Sub
 
     <Fact>
     Public Sub PluginLoadDescribesItselfAndGivesAliasesWhereNoneIsSet()

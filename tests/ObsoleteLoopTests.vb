@@ -6,7 +6,7 @@ Imports Xunit
 
 Public Class ObsoleteLoopTests
     Shared Sub New()
-        Instances.ComponentServer.LoadAssembly(GetType(loopStart_OBSOLETE_01).Assembly.Location)
+        LoadPlugin()
     End Sub
 
     Private Shared Function Chain01(ls As loopStart_OBSOLETE_01, le As loopEnd_OBSOLETE_01, start As Object, count As Integer) As GH_Document

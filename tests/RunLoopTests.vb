@@ -9,7 +9,7 @@ Imports Xunit
 
 Public Class RunLoopTests
     Shared Sub New()
-        Instances.ComponentServer.LoadAssembly(GetType(RunLoop).Assembly.Location)
+        LoadPlugin()
     End Sub
 
     ''' <summary>A loop file saved as the host saves: Loop Input -> Addition (D0 + Counter) ->

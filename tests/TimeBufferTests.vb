@@ -6,7 +6,7 @@ Imports Xunit
 
 Public Class TimeBufferTests
     Shared Sub New()
-        Instances.ComponentServer.LoadAssembly(GetType(TimeBuffer).Assembly.Location)
+        LoadPlugin()
     End Sub
 
     <Fact>
