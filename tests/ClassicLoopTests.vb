@@ -62,6 +62,13 @@ Public Class ClassicLoopTests
         duringLoop.Clear()
         DoubleClick(ls)
         Assert.Equal({"{0;0}: 2 {1;0}: 3 {2;0}: 4", "{0}: 2", "{0}: 3"}, duringLoop)
+
+        Click(le, "Record data")
+        DoubleClick(ls)
+        Click(le, "Record data")
+        Click(le, "Record data")
+        Enter(ls.Params.Input(0), 3)
+        Assert.Equal("{2;0}: 4 {3;0}: 5", Shown(le.Params.Output(0)))
     End Sub
 
     <Fact>
