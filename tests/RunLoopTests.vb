@@ -152,13 +152,16 @@ Public Class RunLoopTests
         Dim path = LoopFile("carried")
         Dim runLoop = Placed(path, 1, 1)
         Click(runLoop, "Record data")
+        Click(runLoop, "Use timer")
         TypeTimeout(runLoop, "9000")
         File.Delete(path)
         Dim opened = Reopen(runLoop.OnPingDocument())
         Dim openedLoop = opened.Objects.OfType(Of RunLoop).Single()
         opened.NewSolution(False)
 
-        Assert.Equal(("Record", "9000", "I D0 D1"), (openedLoop.Message, MenuItems(openedLoop).OfType(Of GUI.GH_MenuTextBox).Single().Text, Names(openedLoop.Params.Input)))
+        Assert.Equal(("Record & Timer", "9000", "I D0 D1"), (openedLoop.Message, MenuItems(openedLoop).OfType(Of GUI.GH_MenuTextBox).Single().Text, Names(openedLoop.Params.Input)))
+        Assert.Equal("{0;0}: 1", Shown(openedLoop.Params.Output(0)))
+        openedLoop.ExpireSolution(True)
         Assert.Equal("{0;0}: 1 {1;0}: 2", Shown(openedLoop.Params.Output(0)))
     End Sub
 

@@ -44,8 +44,8 @@ Public Class TimeBufferTests
             Application.DoEvents()
         End While
         Assert.Equal((">>>", "{0}: 8"), (buffer.Message, Shown(buffer.Params.Output(0))))
-        Dim opened = Reopen(document).Objects.OfType(Of TimeBuffer).Single()
         Click(buffer, "Multithreaded")
-        Assert.Equal(("", True), (buffer.Message, MenuItems(opened).OfType(Of ToolStripMenuItem).Single(Function(i) i.Text = "Multithreaded").Checked))
+        Dim opened = Reopen(document).Objects.OfType(Of TimeBuffer).Single()
+        Assert.Equal(("", False), (buffer.Message, MenuItems(opened).OfType(Of ToolStripMenuItem).Single(Function(i) i.Text = "Multithreaded").Checked))
     End Sub
 End Class
