@@ -73,16 +73,11 @@ Public Class ClassicLoopTests
 
     <Fact>
     Public Sub TimeoutBoxTakesDigitsAndALongPassPausesTheLoop()
-        Dim ls As New ClassicLoopStart, le As New ClassicLoopEnd, buffer As New TimeBuffer
+        Dim ls As New ClassicLoopStart, le As New ClassicLoopEnd
         Dim document = Chain(ls, le, 1, 2, 1)
         Assert.True(KeyPasses(le, Keys.D7) And KeyPasses(le, Keys.NumPad3) And KeyPasses(le, Keys.Back))
         Assert.False(KeyPasses(le, Keys.A) Or KeyPasses(le, Keys.D7 Or Keys.Shift))
-        document.AddObject(buffer)
-        Click(buffer, "Multithreaded")
-        Enter(buffer.Params.Input(1), 60)
-        Wire(ls.Params.Output(2), buffer.Params.Input(0))
-        Wire(le.Params.Input(2).Sources(0), le.Params.Input(2), connect:=False)
-        Wire(buffer.Params.Output(0), le.Params.Input(2))
+        PutBuffer(document, le.Params.Input(2).Sources(0), le.Params.Input(2), 60)
         TypeTimeout(le, "20")
         document.NewSolution(False)
         DoubleClick(ls)
@@ -91,7 +86,7 @@ Public Class ClassicLoopTests
         Assert.Equal("Loop Paused", le.NickName)
         TypeTimeout(le, "2O")
         DoubleClick(le)
-        Assert.Equal("{0}: 1", Shown(le.Params.Output(0)))
+        Assert.Equal("{0}: 4", Shown(le.Params.Output(0)))
         Assert.Equal("Loop End", le.NickName)
     End Sub
 

@@ -41,18 +41,12 @@ Public Class FastLoopTests
 
     <Fact>
     Public Sub TimeoutBoxTakesDigitsAndStopsAfterTheRoundThatPassedIt()
-        Dim ls As New LoopStart, le As New LoopEnd, buffer As New TimeBuffer
+        Dim ls As New LoopStart, le As New LoopEnd
         Dim document = Chain(ls, le, 1, 5, 1)
         Assert.True(KeyPasses(le, Keys.D0) And KeyPasses(le, Keys.NumPad9) And KeyPasses(le, Keys.Back))
         Assert.False(KeyPasses(le, Keys.OemMinus) Or KeyPasses(le, Keys.D1 Or Keys.Control))
-        Dim body = document.Objects.OfType(Of GH_AdditionComponent).Single()
-        document.AddObject(buffer)
-        Click(buffer, "Multithreaded")
-        Enter(buffer.Params.Input(1), 200)
-        Wire(ls.Params.Output(2), body.Params.Input(0), connect:=False)
-        Wire(ls.Params.Output(2), buffer.Params.Input(0))
         TypeTimeout(le, "300")
-        Wire(buffer.Params.Output(0), body.Params.Input(0))
+        PutBuffer(document, ls.Params.Output(2), document.Objects.OfType(Of GH_AdditionComponent).Single().Params.Input(0), 200)
 
         Assert.Equal(("{0}: 3", "Timeout value reached"), (Shown(le.Params.Output(0)), Warnings(le)))
         TypeTimeout(le, "1.5")

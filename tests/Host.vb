@@ -55,6 +55,17 @@ Module Host
         If target.Attributes.Parent Is Nothing Then target.ExpireSolution(True) Else target.Attributes.Parent.DocObject.ExpireSolution(True)
     End Sub
 
+    ''' <summary>A single-threaded Time Buffer of ms put into the wire from source to target.</summary>
+    Sub PutBuffer(document As GH_Document, source As IGH_Param, target As IGH_Param, ms As Integer)
+        Dim buffer As New Anemone.TimeBuffer
+        document.AddObject(buffer)
+        Click(buffer, "Multithreaded")
+        Enter(buffer.Params.Input(1), ms)
+        Wire(source, target, connect:=False)
+        Wire(source, buffer.Params.Input(0))
+        Wire(buffer.Params.Output(0), target)
+    End Sub
+
     ''' <summary>Values typed into a parameter; the solution follows.</summary>
     Sub Enter(param As Object, ParamArray values As Object())
         param.SetPersistentData(values)

@@ -31,15 +31,7 @@ Public Class RunLoopTests
             Wire(input.Params.Output(stream), output.Params.Input(stream))
         Next
         If exitOnCounter Then Wire(input.Params.Output(1), output.Params.Input(1))
-        If bufferMs > 0 Then
-            Dim buffer As New TimeBuffer
-            document.AddObject(buffer)
-            Click(buffer, "Multithreaded")
-            Enter(buffer.Params.Input(1), bufferMs)
-            Wire(body.Params.Output(0), output.Params.Input(2), connect:=False)
-            Wire(body.Params.Output(0), buffer.Params.Input(0))
-            Wire(buffer.Params.Output(0), output.Params.Input(2))
-        End If
+        If bufferMs > 0 Then PutBuffer(document, body.Params.Output(0), output.Params.Input(2), bufferMs)
         If password IsNot Nothing Then
             Dim lock As New SetPassword
             document.AddObject(lock)
