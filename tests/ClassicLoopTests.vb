@@ -154,14 +154,14 @@ Public Class ClassicLoopTests
         ls.Params.Input(3).NickName = "X"
         ls.VariableParameterEdit(GH_ParameterSide.Input, 2, False)
 
-        Assert.Equal("N T X D1", String.Join(" ", ls.Params.Input.Select(Function(p) p.NickName)))
-        Assert.Equal("> C D0 D1", String.Join(" ", ls.Params.Output.Select(Function(p) p.NickName)))
-        Assert.Equal("D0 D1 D2", String.Join(" ", le.Params.Output.Select(Function(p) p.NickName)))
+        Assert.Equal("N T X D1", Names(ls.Params.Input))
+        Assert.Equal("> C D0 D1", Names(ls.Params.Output))
+        Assert.Equal("D0 D1 D2", Names(le.Params.Output))
         Dim passes = 0
         AddHandler ls.SolutionExpired, Sub() passes += 1
         le.VariableParameterEdit(GH_ParameterSide.Input, 2, False)
         Assert.Equal(2, passes)
-        Assert.Equal("D0 D1", String.Join(" ", le.Params.Input.Skip(2).Select(Function(p) p.NickName)))
+        Assert.Equal("D0 D1", Names(le.Params.Input.Skip(2)))
         DoubleClick(ls)
         Assert.Equal("{0}: 4", Shown(le.Params.Output(1)))
     End Sub

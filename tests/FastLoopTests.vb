@@ -103,8 +103,8 @@ Public Class FastLoopTests
         ls.VariableParameterEdit(GH_ParameterSide.Input, 1, False)
         le.VariableParameterEdit(GH_ParameterSide.Input, 2, False)
 
-        Assert.Equal("I Y D1", String.Join(" ", ls.Params.Input.Select(Function(p) p.NickName)))
-        Assert.Equal("> C D0 D1", String.Join(" ", ls.Params.Output.Select(Function(p) p.NickName)))
+        Assert.Equal("I Y D1", Names(ls.Params.Input))
+        Assert.Equal("> C D0 D1", Names(ls.Params.Output))
         Assert.Equal(("D0", "D0"), (le.Params.Input(2).NickName, le.Params.Output.Single().NickName))
     End Sub
 

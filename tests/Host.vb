@@ -75,6 +75,10 @@ Module Host
         Return param.VolatileData.ToString()
     End Function
 
+    Function Names(params As IEnumerable(Of IGH_Param)) As String
+        Return String.Join(" ", params.Select(Function(p) p.NickName))
+    End Function
+
     Function Warnings(obj As GH_DocumentObject) As String
         Return String.Join(" ", obj.RuntimeMessages(GH_RuntimeMessageLevel.Warning).Concat(obj.RuntimeMessages(GH_RuntimeMessageLevel.Error)))
     End Function

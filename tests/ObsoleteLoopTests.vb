@@ -17,10 +17,6 @@ Public Class ObsoleteLoopTests
         Return Chain(ls, le, start, count, 1, countAt:=1)
     End Function
 
-    Private Shared Function Names(params As IEnumerable(Of IGH_Param)) As String
-        Return String.Join(" ", params.Select(Function(p) p.NickName))
-    End Function
-
     <Fact>
     Public Sub Version01EndFeedsTheFourthInputUntilTheCount()
         Dim ls As New loopStart_OBSOLETE_01, le As New loopEnd_OBSOLETE_01

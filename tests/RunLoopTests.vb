@@ -54,10 +54,6 @@ Public Class RunLoopTests
         Click(runLoop, "Assign .gh file")
     End Sub
 
-    Private Shared Function Names(params As IEnumerable(Of IGH_Param)) As String
-        Return String.Join(" ", params.Select(Function(p) p.NickName))
-    End Function
-
     Private Shared Function Placed(path As String, iterations As Integer, ParamArray streams As Object()) As RunLoop
         Dim runLoop As New RunLoop
         Place(runLoop).NewSolution(False)
