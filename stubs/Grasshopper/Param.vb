@@ -91,6 +91,12 @@ Namespace Grasshopper.Kernel
         Public Sub SetPersistentData(ParamArray values As Object())
             PersistentData.Clear()
             PersistentData.AppendRange(values.Select(AddressOf ToItem), New GH_Path(0))
+            ExpireAfterEdit()
+        End Sub
+
+        ''' <summary>After a user's edit the parameter collects again: its owner component, or the
+        ''' parameter itself when it stands alone, is solved again.</summary>
+        Private Sub ExpireAfterEdit()
             If OwnerComponent Is Nothing Then
                 ExpireSolution(True)
             Else
@@ -180,8 +186,7 @@ Namespace Grasshopper.Kernel
                                 For Each source In m_sources.ToList()
                                     RemoveSource(source)
                                 Next
-                                ClearData()
-                                If OwnerComponent Is Nothing Then ExpireSolution(True) Else OwnerComponent.ExpireSolution(True)
+                                ExpireAfterEdit()
                             End Sub, m_sources.Count > 0)
         End Sub
 #End Region
