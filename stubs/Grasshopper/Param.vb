@@ -87,10 +87,11 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
 
-        ''' <summary>Host-side setter: the values a user types into the parameter.</summary>
+        ''' <summary>Host-side setter: the values a user types into the parameter; none clears
+        ''' them, leaving no branch.</summary>
         Public Sub SetPersistentData(ParamArray values As Object())
             PersistentData.Clear()
-            PersistentData.AppendRange(values.Select(AddressOf ToItem), New GH_Path(0))
+            If values.Length > 0 Then PersistentData.AppendRange(values.Select(AddressOf ToItem), New GH_Path(0))
             ExpireAfterEdit()
         End Sub
 
