@@ -487,7 +487,7 @@ Public Class ClassicLoopEnd
 
       Dim Goid = GuidsBase.Anemone04.ClassicLoopStart
 
-      If Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = Goid Then
+      If Params.Input(0).Sources(0).Attributes.Parent IsNot Nothing AndAlso Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = Goid Then
 
         Dim TempObj = Params.Input(0).Sources(0).Attributes.Parent.DocObject
         ls = TryCast(TempObj, ClassicLoopStart)

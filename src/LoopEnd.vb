@@ -273,14 +273,14 @@ Public Class LoopEnd
         If Params.Input(0).SourceCount = 1 Then
             ' Locate the start of the loop
             Dim MyGuid As Guid = GuidsBase.Anemone04.SpeedyLoopStart
-            If Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = MyGuid Then
+            If Params.Input(0).Sources(0).Attributes.Parent IsNot Nothing AndAlso Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = MyGuid Then
                 Dim RegnaTempusFugit As IGH_DocumentObject = Params.Input(0).Sources(0).Attributes.Parent.DocObject
                 MyLoopStart = TryCast(RegnaTempusFugit, LoopStart)
+            End If
 
-                If MyLoopStart Is Nothing Then
-                    AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Could not recognize Loop Start.")
-                    KeepGoing = False
-                End If
+            If MyLoopStart Is Nothing Then
+                AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Could not recognize Loop Start.")
+                KeepGoing = False
             End If
         ElseIf Params.Input(0).SourceCount = 0 Then
             AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Please connect Loop End with Loop Start.")

@@ -138,6 +138,11 @@ Public Class ClassicLoopTests
         Assert.Equal("Loop Start and Loop End must have the same amount of data streams (D inputs/outputs).", Warnings(longer))
         Assert.Equal("Loop Start and Loop End must have the same amount of data streams (D inputs/outputs).", Warnings(unequal))
         Assert.Equal("", Shown(unequal.Params.Output(2)))
+
+        Dim free As New Param_GenericObject, alone As New ClassicLoopEnd
+        Place(free, alone).NewSolution(False)
+        Wire(free, alone.Params.Input(0))
+        Assert.Equal(("", GH_SolutionPhase.Computed), (Warnings(alone), alone.Phase))
     End Sub
 
     <Fact>

@@ -3,6 +3,7 @@ Imports Anemone
 Imports Grasshopper
 Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Components
+Imports Grasshopper.Kernel.Parameters
 Imports Xunit
 
 Public Class FastLoopTests
@@ -82,6 +83,10 @@ Public Class FastLoopTests
         Dim classic As New ClassicLoopEnd, other As New LoopStart
         Chain(other, classic, 1, 2, 1)
         Assert.Equal("Could not recognize Loop End.", Warnings(other))
+        Dim free As New Param_GenericObject, alone As New LoopEnd
+        Place(free, alone).NewSolution(False)
+        Wire(free, alone.Params.Input(0))
+        Assert.Equal("Could not recognize Loop Start.", Warnings(alone))
 
         Dim unequal As New LoopStart, longer As New LoopEnd
         Chain(unequal, longer, 1, 2, 1)
