@@ -51,7 +51,7 @@ Public Module CustomRendering
                 pathBounds.Width += 1.0F
                 pathBounds.Height += 1.0F
 
-                If (linkParameter.Attributes.Parent.Selected And Not source.Attributes.Parent.Selected) Then
+                If (linkParameter.Attributes.Parent.Selected And Not If(source.Attributes.Parent, source.Attributes).Selected) Then
                     'Selected
                     Dim sourceVector As New Vector3d(linkInputGrip.X - sourceOutputGrip.X, linkInputGrip.Y - sourceOutputGrip.Y, 0)
                     Dim OXVector As New Vector3d(1, 0, 0)
@@ -78,7 +78,7 @@ Public Module CustomRendering
                     ltBrush.Dispose()
                     wire.Dispose()
                     ltWire.Dispose()
-                ElseIf (source.Attributes.Parent.Selected And Not linkParameter.Attributes.Parent.Selected) Then
+                ElseIf (If(source.Attributes.Parent, source.Attributes).Selected And Not linkParameter.Attributes.Parent.Selected) Then
                     'Second Selected
                     Dim sourceVector As New Vector3d(linkInputGrip.X - sourceOutputGrip.X, linkInputGrip.Y - sourceOutputGrip.Y, 0)
                     Dim OXVector As New Vector3d(1, 0, 0)
@@ -101,7 +101,7 @@ Public Module CustomRendering
                     wire.Dispose()
                     ltWire.Dispose()
 
-                ElseIf (source.Attributes.Parent.Selected And linkParameter.Attributes.Parent.Selected) Then
+                ElseIf (If(source.Attributes.Parent, source.Attributes).Selected And linkParameter.Attributes.Parent.Selected) Then
                     'Entire group selected
                     Dim sourceVector As New Vector3d(linkInputGrip.X - sourceOutputGrip.X, linkInputGrip.Y - sourceOutputGrip.Y, 0)
                     Dim OXVector As New Vector3d(1, 0, 0)

@@ -56,7 +56,7 @@ Public Class LoopEndAttributes
 
                         ' Loop End selected alone: a faint black dash lies under a gradient
                         ' running from transparent at Loop Start to green at Loop End.
-                        If myInputParam.Attributes.Parent.Selected And Not outputParam.Attributes.Parent.Selected Then
+                        If myInputParam.Attributes.Parent.Selected And Not If(outputParam.Attributes.Parent, outputParam.Attributes).Selected Then
 
                             Dim dv As New Vector3d(pInp.X - pOut.X, pInp.Y - pOut.Y, 0)
                             Dim dvx As New Vector3d(1, 0, 0)
@@ -75,7 +75,7 @@ Public Class LoopEndAttributes
                             GradientBrush.Dispose()
                             pen2.Dispose()
                             pen.Dispose()
-                        ElseIf outputParam.Attributes.Parent.Selected And Not myInputParam.Attributes.Parent.Selected Then
+                        ElseIf If(outputParam.Attributes.Parent, outputParam.Attributes).Selected And Not myInputParam.Attributes.Parent.Selected Then
 
                             Dim dv As New Vector3d(pInp.X - pOut.X, pInp.Y - pOut.Y, 0)
                             Dim dvx As New Vector3d(1, 0, 0)
@@ -94,7 +94,7 @@ Public Class LoopEndAttributes
                             GradientBrush.Dispose()
                             pen2.Dispose()
                             pen.Dispose()
-                        ElseIf outputParam.Attributes.Parent.Selected And myInputParam.Attributes.Parent.Selected Then
+                        ElseIf If(outputParam.Attributes.Parent, outputParam.Attributes).Selected And myInputParam.Attributes.Parent.Selected Then
 
                             ' Both ends selected: the wire is a solid green dash with no fade.
                             Dim dv As New Vector3d(pInp.X - pOut.X, pInp.Y - pOut.Y, 0)

@@ -65,6 +65,13 @@ Public Class LinkWireTests
         Assert.Equal("plain grey grey", link())
         Click(le.Params.Input(0), "Wire display: hidden")
         Assert.Equal("none", link())
+        Click(le.Params.Input(0), "Wire display: default")
+        Dim free As New Parameters.Param_GenericObject
+        le.OnPingDocument().AddObject(free)
+        free.Attributes.Pivot = New PointF(20, 100)
+        Wire(free, le.Params.Input(0))
+        free.Attributes.Selected = True
+        Assert.Equal("dashed green grey", Look(free, le.Params.Input(0)))
     End Sub
 
     <Fact>
