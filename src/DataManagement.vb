@@ -66,7 +66,7 @@ Module DataManagement
         Dim strOut As New GH_Structure(Of IGH_Goo)
 
         'start outer cycle
-        curInd = 0
+        curInd = If(struct.PathCount > 0, struct.Paths(0).Dimension(0), 0)
 
         ' Branches are grouped by their leading element, and that element is dropped. When the
         ' element changes, the finished group goes to output firstInd + element. Example with

@@ -113,7 +113,7 @@ Public Class loopStart_OBSOLETE_02
 	Private Sub dispatchInputData(ByRef struct As GH_Structure(Of IGH_Goo), ByRef da As IGH_DataAccess, ByVal firstInd As Integer)
 		
 		Dim hypStruct As New GH_Structure(Of IGH_Goo)
-		Dim oldPath As Integer = 0
+		Dim oldPath As Integer = If(struct.PathCount > 0, struct.Paths(0).Dimension(0), 0)
 	
 		For I As Integer = 0 To struct.PathCount - 1
 			Dim path As New GH_Path(struct.Paths(I))

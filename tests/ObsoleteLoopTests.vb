@@ -81,6 +81,9 @@ Public Class ObsoleteLoopTests
         Enter(ls.Params.Input(4), "a")
         DoubleClick(ls)
         Assert.Equal(("{0}: 4", "{0}: a"), (Shown(le.Params.Output(0)), Shown(le.Params.Output(1))))
+        Enter(ls.Params.Input(3))
+        DoubleClick(ls)
+        Assert.Equal("{0}: a", Shown(le.Params.Output(1)))
 
         Assert.False(le.VariableParameterEdit(GH_ParameterSide.Input, 2, False))
         Assert.True(ls.VariableParameterEdit(GH_ParameterSide.Input, 4, False) And le.VariableParameterEdit(GH_ParameterSide.Input, 3, False))
