@@ -160,9 +160,8 @@ Public Class loopEnd_OBSOLETE_02
             Return
         End If
 
-        ' While paused, Clicked is left set. Each solution then repeats this reset and returns
-        ' before reaching the pause branch.
-        If ls.Clicked Then
+        ' While paused, Clicked is left set and the reset waits until the loop resumes.
+        If ls.Clicked And Not pause Then
             If pause = False Then
                 ls.Clicked = False
             End If

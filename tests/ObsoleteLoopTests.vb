@@ -69,6 +69,22 @@ Public Class ObsoleteLoopTests
     End Sub
 
     <Fact>
+    Public Sub Version02RerunWhilePausedWaitsForTheResume()
+        Dim ls As New loopStart_OBSOLETE_02, le As New loopEnd_OBSOLETE_02
+        Chain02(ls, le, 1, 3)
+        DoubleClick(le)
+        Dim expired = 0
+        AddHandler ls.SolutionExpired, Sub()
+                                           expired += 1
+                                           If expired = 50 Then DoubleClick(le)
+                                       End Sub
+        DoubleClick(ls)
+        Assert.Equal((1, "Loop Paused", "{0}: 5"), (expired, le.NickName, Shown(le.Params.Output(0))))
+        DoubleClick(le)
+        Assert.Equal(("Loop End", "{0}: 5"), (le.NickName, Shown(le.Params.Output(0))))
+    End Sub
+
+    <Fact>
     Public Sub Version02PlusAndMinusWorkOnTheLastStreamAndWrongWiringWarns()
         Dim ls As New loopStart_OBSOLETE_02, le As New loopEnd_OBSOLETE_02
         Dim document = Chain02(ls, le, 1, 2)
