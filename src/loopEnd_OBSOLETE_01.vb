@@ -146,8 +146,8 @@ Public Class loopEnd_OBSOLETE_01
                 End If
                 'recording data of each run
             ElseIf recchk = True Then
-                Dim Gtree As GH_Structure(Of IGH_Goo) = Nothing
-                Gtree = AnyData.Duplicate
+                Dim Gtree As New GH_Structure(Of IGH_Goo)
+                If AnyData IsNot Nothing Then Gtree = AnyData.Duplicate
                 For i As Integer = 0 To Gtree.Paths.Count - 1
                     Dim newPath As GH_Path = New GH_Path(Gtree.Paths(i))
                     Dim oldPath As GH_Path = New GH_Path(Gtree.Paths(i))

@@ -157,6 +157,8 @@ Public Class loopStart_OBSOLETE_02
 					struct.AppendRange(Data.Branch(j), path)
 				Next
 			Else
+				' No tree counts as an empty one, which adds no path.
+				Data = New GH_Structure(Of IGH_Goo)
 				For j As Integer = 0 To Data.PathCount - 1
 					Dim path As New GH_Path(Data.Paths(j))
 					path = path.PrependElement((I - firstInd))
