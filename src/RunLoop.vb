@@ -344,9 +344,12 @@ Public Class RunLoop
             If archive.ReadFromFile(filepath) Then
                 Dim flag = archive.ExtractObject(doc, "Definition")
                 doc.DestroyProxySources()
+            Else
+                doc = Nothing
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            doc = Nothing
         End Try
 
         If doc IsNot Nothing Then
@@ -374,6 +377,8 @@ Public Class RunLoop
                 End If
             Next
         Else
+            ls = Nothing
+            le = Nothing
             AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Failed to open the document.")
         End If
 
