@@ -50,30 +50,30 @@ Public Class ClassicLoopEnd
   End Property
 
   ''' <summary>
-  ''' Only top-row digits (48-57), keypad digits (96-105) and Backspace get through. KeyData carries
+  ''' Only top-row digits, keypad digits and Backspace get through. KeyData carries
   ''' modifier bits, so Shift or Ctrl with a digit falls outside both ranges and is suppressed.
   ''' </summary>
   Private Sub TimeKeyDown(sender As Object, e As KeyEventArgs)
 
 
-    Dim supress As Boolean = True
+    Dim suppress As Boolean = True
 
-    If e.KeyData >= 48 And e.KeyData <= 57 Then
+    If e.KeyData >= Keys.D0 And e.KeyData <= Keys.D9 Then
 
-      supress = False
+      suppress = False
 
     End If
     If e.KeyData = Keys.Back Then
 
-      supress = False
+      suppress = False
 
     End If
 
-    If e.KeyData >= 96 And e.KeyData <= 105 Then
-      supress = False
+    If e.KeyData >= Keys.NumPad0 And e.KeyData <= Keys.NumPad9 Then
+      suppress = False
     End If
 
-    e.SuppressKeyPress = supress
+    e.SuppressKeyPress = suppress
 
   End Sub
 

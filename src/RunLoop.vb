@@ -118,11 +118,11 @@ Public Class RunLoop
     End Sub
     Private Sub TimeKeyDown(sender As Object, e As KeyEventArgs)
         Dim suppress As Boolean = True
-        If CInt(e.KeyData) >= CInt(Keys.D0) And CInt(e.KeyData) <= CInt(Keys.D9) Then
+        If e.KeyData >= Keys.D0 And e.KeyData <= Keys.D9 Then
             suppress = False
         ElseIf e.KeyData = Keys.Back Then
             suppress = False
-        ElseIf CInt(e.KeyData) >= CInt(Keys.NumPad0) And CInt(e.KeyData) <= CInt(Keys.NumPad9) Then
+        ElseIf e.KeyData >= Keys.NumPad0 And e.KeyData <= Keys.NumPad9 Then
             suppress = False
         End If
         e.SuppressKeyPress = suppress
