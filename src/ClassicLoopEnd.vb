@@ -477,7 +477,7 @@ Public Class ClassicLoopEnd
 
   Private Function FindStart() As Boolean
 
-    Dim mybool As Boolean = True
+    Dim KeepGoing As Boolean = True
 
     ' Cleared first so that a removed or rewired link does not leave the previous Loop Start in
     ' use.
@@ -485,17 +485,14 @@ Public Class ClassicLoopEnd
 
     If Params.Input(0).SourceCount = 1 Then
 
-      Dim Goid = GuidsBase.Anemone04.ClassicLoopStart
+      If Params.Input(0).Sources(0).Attributes.Parent IsNot Nothing AndAlso Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = GuidsBase.Anemone04.ClassicLoopStart Then
 
-      If Params.Input(0).Sources(0).Attributes.Parent IsNot Nothing AndAlso Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = Goid Then
-
-        Dim TempObj = Params.Input(0).Sources(0).Attributes.Parent.DocObject
-        ls = TryCast(TempObj, ClassicLoopStart)
+        ls = TryCast(Params.Input(0).Sources(0).Attributes.Parent.DocObject, ClassicLoopStart)
 
         If ls Is Nothing Then
 
           AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Could not recognize Loop Start.")
-          mybool = False
+          KeepGoing = False
 
         End If
 
@@ -504,12 +501,12 @@ Public Class ClassicLoopEnd
     ElseIf Params.Input(0).SourceCount = 0 Then
 
       AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Please connect Loop End with Loop Start.")
-      mybool = False
+      KeepGoing = False
 
     Else
 
       AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Please connect Loop End with only ONE (eins, uno, un, so, jeden) Loop Start.")
-      mybool = False
+      KeepGoing = False
     End If
 
     ' Both sides have two fixed parameters ahead of the data streams (link and Counter outputs,
@@ -517,11 +514,11 @@ Public Class ClassicLoopEnd
     If Not ls Is Nothing AndAlso ls.Params.Output.Count <> Params.Input.Count Then
 
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Loop Start and Loop End must have the same amount of data streams (D inputs/outputs).")
-      mybool = False
+      KeepGoing = False
 
     End If
 
-    Return mybool
+    Return KeepGoing
 
   End Function
 

@@ -139,17 +139,17 @@ Public Class ClassicLoopStart
   ''' </summary>
   Private Function FindEnd() As Boolean
 
-    Dim mybool As Boolean = True
+    Dim KeepGoing As Boolean = True
 
     If Params.Output(0).Recipients.Count = 0 Then
 
       AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Please connect Loop End with Loop Start.")
-      mybool = False
+      KeepGoing = False
 
     ElseIf Params.Output(0).Recipients.Count > 1 Then
 
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Please connect Loop Start with only one (eins, uno, un, so, jeden) Loop End.")
-      mybool = False
+      KeepGoing = False
 
     Else
 
@@ -158,7 +158,7 @@ Public Class ClassicLoopStart
         If Params.Output(0).Recipients(0).Attributes.Parent.DocObject.ComponentGuid <> GuidsBase.Anemone04.ClassicLoopEnd Then
 
           AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Could not recognize Loop End.")
-          mybool = False
+          KeepGoing = False
 
         Else
 
@@ -173,13 +173,13 @@ Public Class ClassicLoopStart
       If Not MyLoopEnd Is Nothing AndAlso MyLoopEnd.Params.Input.Count <> Params.Output.Count Then
 
         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Loop Start and Loop End must have the same amount of data streams (D inputs/outputs).")
-        mybool = False
+        KeepGoing = False
 
       End If
 
     End If
 
-    Return mybool
+    Return KeepGoing
 
   End Function
   ''' <summary>

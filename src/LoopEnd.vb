@@ -161,10 +161,7 @@ Public Class LoopEnd
             ' The time limit counts from here, so duplicating the document uses up part of it.
             SafeStop.Restart()
 
-            Dim myDoc As GH_Document = Nothing
-            Dim myNewDoc As GH_Document = Nothing
-            myDoc = OnPingDocument()
-            myNewDoc = GH_Document.DuplicateDocument(myDoc)
+            Dim myNewDoc As GH_Document = GH_Document.DuplicateDocument(OnPingDocument())
 
             ' The copies are found by the InstanceGuid values of the originals.
             Dim MyInceptLoopStart As LoopStart = myNewDoc.FindObject(MyLoopStart.InstanceGuid, False)
@@ -188,7 +185,7 @@ Public Class LoopEnd
                 MyInceptLoopStart.Params.UnregisterInputParameter(MyInceptLoopStart.Params.Input(i), True)
             Next
 
-            Dim shallweexitthisman As Boolean = False
+            Dim stopLoop As Boolean = False
             ' Runs NumOfLoop + 1 rounds with Counter 0 to NumOfLoop. Iterations 3 gives
             ' counters 0, 1, 2, 3, and Iterations 0 still gives one round.
             For i As Integer = 0 To MyInceptLoopStart.NumOfLoop Step 1
@@ -207,7 +204,7 @@ Public Class LoopEnd
                 If eVal IsNot Nothing AndAlso eVal.DataCount > 0 Then
                     Dim ghbool As GH_Boolean = eVal.Branch(0)(0)
                     If ghbool IsNot Nothing Then
-                        shallweexitthisman = ghbool.Value
+                        stopLoop = ghbool.Value
                     End If
                 End If
 
@@ -231,7 +228,7 @@ Public Class LoopEnd
                     Exit For
                 End If
 
-                If shallweexitthisman Then Exit For
+                If stopLoop Then Exit For
             Next
 
             Incept = False
@@ -272,10 +269,8 @@ Public Class LoopEnd
         ' with a warning.
         If Params.Input(0).SourceCount = 1 Then
             ' Locate the start of the loop
-            Dim MyGuid As Guid = GuidsBase.Anemone04.SpeedyLoopStart
-            If Params.Input(0).Sources(0).Attributes.Parent IsNot Nothing AndAlso Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = MyGuid Then
-                Dim RegnaTempusFugit As IGH_DocumentObject = Params.Input(0).Sources(0).Attributes.Parent.DocObject
-                MyLoopStart = TryCast(RegnaTempusFugit, LoopStart)
+            If Params.Input(0).Sources(0).Attributes.Parent IsNot Nothing AndAlso Params.Input(0).Sources(0).Attributes.Parent.DocObject.ComponentGuid = GuidsBase.Anemone04.SpeedyLoopStart Then
+                MyLoopStart = TryCast(Params.Input(0).Sources(0).Attributes.Parent.DocObject, LoopStart)
             End If
 
             If MyLoopStart Is Nothing Then
