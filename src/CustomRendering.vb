@@ -103,9 +103,6 @@ Public Module CustomRendering
 
                 ElseIf (If(source.Attributes.Parent, source.Attributes).Selected And linkParameter.Attributes.Parent.Selected) Then
                     'Entire group selected
-                    Dim sourceVector As New Vector3d(linkInputGrip.X - sourceOutputGrip.X, linkInputGrip.Y - sourceOutputGrip.Y, 0)
-                    Dim OXVector As New Vector3d(1, 0, 0)
-                    Dim direction As Single = CSng(RhinoMath.ToDegrees(Vector3d.VectorAngle(OXVector, sourceVector, Plane.WorldXY)))
                     Dim wire As New Pen(wireSelectedA, width)
                     wire.DashPattern = {5, 1}
                     wire.DashCap = DashCap.Triangle

@@ -7,8 +7,8 @@ Imports GH_IO.Serialization
 
 
 ''' <summary>
-''' Input parameter with the nickname "&lt;" that carries text items; both branches of Exposure
-''' return hidden, so it never shows in the toolbar.
+''' Input parameter with the nickname "&lt;" that carries text items; Exposure returns hidden,
+''' so it never shows in the toolbar.
 ''' </summary>
 Public Class LinkParameter
     Inherits GH_Param(Of GH_String)
@@ -31,13 +31,7 @@ Public Class LinkParameter
 
     Public Overrides ReadOnly Property Exposure As GH_Exposure
         Get
-            Dim hide = False
-            If hide Then
-                Return GH_Exposure.hidden
-            Else
-                Return GH_Exposure.hidden
-            End If
-
+            Return GH_Exposure.hidden
         End Get
     End Property
 

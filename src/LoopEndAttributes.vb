@@ -36,9 +36,9 @@ Public Class LoopEndAttributes
                         If Not canvas.Painter.ConnectionVisible(pOut, pInp) Then Continue For
 
 
-                        Dim Bspline As GraphicsPath = GH_Painter.ConnectionPath(pOut, pInp, GH_WireDirection.right, GH_WireDirection.left)
+                        Dim connectionPath As GraphicsPath = GH_Painter.ConnectionPath(pOut, pInp, GH_WireDirection.right, GH_WireDirection.left)
 
-                        If Bspline Is Nothing Then Continue For
+                        If connectionPath Is Nothing Then Continue For
 
                         ' The width grows as the view zooms out and never drops below 3: zoom
                         ' 0.25 gives 6, while zoom 1 and above give 3.
@@ -46,9 +46,9 @@ Public Class LoopEndAttributes
                         If width < 3 Then width = 3
 
                         Dim FadeHalfAlpha As Color = Color.FromArgb(150, Color.Black)
-                        Dim collcolor As Color = Color.FromArgb(255, 128, 210, 50)
+                        Dim selectedColor As Color = Color.FromArgb(255, 128, 210, 50)
                         Dim FadeAlpha As Color = Color.FromArgb(50, Color.Black)
-                        Dim GradRect As RectangleF = Bspline.GetBounds()
+                        Dim GradRect As RectangleF = connectionPath.GetBounds()
                         ' LinearGradientBrush rejects a rectangle of zero width or height,
                         ' which a straight horizontal or vertical wire would produce.
                         GradRect.Width += 1
@@ -63,15 +63,15 @@ Public Class LoopEndAttributes
                             ' Angle of the wire's direction against the X axis, in degrees, so
                             ' that the gradient runs along the wire.
                             Dim angle As Single = CSng(RhinoMath.ToDegrees(Vector3d.VectorAngle(dvx, dv, Plane.WorldXY)))
-                            Dim GradientBrush As New Drawing2D.LinearGradientBrush(GradRect, Color.Transparent, collcolor, angle)
+                            Dim GradientBrush As New Drawing2D.LinearGradientBrush(GradRect, Color.Transparent, selectedColor, angle)
                             Dim pen2 As New Pen(FadeAlpha, width)
                             Dim pen As Pen = New Pen(GradientBrush, width)
                             pen.DashPattern = {5, 1}
                             pen.DashCap = Drawing2D.DashCap.Triangle
                             pen2.DashPattern = {5, 1}
                             pen2.DashCap = Drawing2D.DashCap.Triangle
-                            graphics.DrawPath(pen2, Bspline)
-                            graphics.DrawPath(pen, Bspline)
+                            graphics.DrawPath(pen2, connectionPath)
+                            graphics.DrawPath(pen, connectionPath)
                             GradientBrush.Dispose()
                             pen2.Dispose()
                             pen.Dispose()
@@ -82,28 +82,25 @@ Public Class LoopEndAttributes
                             Dim angle As Single = CSng(RhinoMath.ToDegrees(Vector3d.VectorAngle(dvx, dv, Plane.WorldXY)))
                             ' Loop Start selected alone: the gradient turns 180 degrees so the
                             ' green lies at the Loop Start side.
-                            Dim GradientBrush As New Drawing2D.LinearGradientBrush(GradRect, Color.Transparent, collcolor, 180 + angle)
+                            Dim GradientBrush As New Drawing2D.LinearGradientBrush(GradRect, Color.Transparent, selectedColor, 180 + angle)
                             Dim pen2 As New Pen(FadeAlpha, width)
                             Dim pen As Pen = New Pen(GradientBrush, width)
                             pen.DashPattern = {5, 1}
                             pen.DashCap = Drawing2D.DashCap.Triangle
                             pen2.DashPattern = {5, 1}
                             pen2.DashCap = Drawing2D.DashCap.Triangle
-                            graphics.DrawPath(pen2, Bspline)
-                            graphics.DrawPath(pen, Bspline)
+                            graphics.DrawPath(pen2, connectionPath)
+                            graphics.DrawPath(pen, connectionPath)
                             GradientBrush.Dispose()
                             pen2.Dispose()
                             pen.Dispose()
                         ElseIf If(outputParam.Attributes.Parent, outputParam.Attributes).Selected And myInputParam.Attributes.Parent.Selected Then
 
                             ' Both ends selected: the wire is a solid green dash with no fade.
-                            Dim dv As New Vector3d(pInp.X - pOut.X, pInp.Y - pOut.Y, 0)
-                            Dim dvx As New Vector3d(1, 0, 0)
-                            Dim angle As Single = CSng(RhinoMath.ToDegrees(Vector3d.VectorAngle(dvx, dv, Plane.WorldXY)))
-                            Dim pen As New Pen(collcolor, width)
+                            Dim pen As New Pen(selectedColor, width)
                             pen.DashPattern = {5, 1}
                             pen.DashCap = Drawing2D.DashCap.Triangle
-                            graphics.DrawPath(pen, Bspline)
+                            graphics.DrawPath(pen, connectionPath)
                             pen.Dispose()
                         Else
                             ' Standard wire
@@ -112,7 +109,7 @@ Public Class LoopEndAttributes
                                     Dim pen As New Pen(FadeHalfAlpha, width)
                                     pen.DashPattern = {5, 1}
                                     pen.DashCap = Drawing2D.DashCap.Triangle
-                                    graphics.DrawPath(pen, Bspline)
+                                    graphics.DrawPath(pen, connectionPath)
                                     pen.Dispose()
                                 Case GH_ParamWireDisplay.faint
                                     ' Faint and hidden wires fall back to the parameter's own
@@ -124,7 +121,7 @@ Public Class LoopEndAttributes
                                     End If
                             End Select
                         End If
-                        Bspline.Dispose()
+                        connectionPath.Dispose()
                     Next
                 End If
 

@@ -24,9 +24,9 @@ Public Class LoopStartAttributes
     ''' </summary>
     Public Overrides Function RespondToMouseDoubleClick(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
         If ContentBox.Contains(e.CanvasLocation) Then
-            Dim Runtime As LoopStart = CType(Owner, LoopStart)
+            Dim loopStart As LoopStart = CType(Owner, LoopStart)
 
-            Runtime.ExpireSolution(True)
+            loopStart.ExpireSolution(True)
 
             Return GH_ObjectResponse.Handled
         End If
