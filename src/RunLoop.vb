@@ -44,12 +44,9 @@ Public Class RunLoop
         Return MyBase.Write(writer)
     End Function
     Public Overrides Function Read(reader As GH_IReader) As Boolean
-        Dim maps As String = reader.GetString("InputMap")
-        InputMap = MappingList.FromString(maps)
-        Dim mapss As String = reader.GetString("OutputMap")
-        OutputMap = MappingList.FromString(mapss)
-        Dim cheker As Byte = reader.GetByte("DocStored")
-        If cheker = CByte(1) Then
+        InputMap = MappingList.FromString(reader.GetString("InputMap"))
+        OutputMap = MappingList.FromString(reader.GetString("OutputMap"))
+        If reader.GetByte("DocStored") = CByte(1) Then
             docBytes = reader.GetByteArray("Internal")
         End If
         If docBytes IsNot Nothing AndAlso docBytes.Length > 0 Then
@@ -64,18 +61,15 @@ Public Class RunLoop
         If doc IsNot Nothing Then
             ls = Nothing
             le = Nothing
-            Dim counter As Integer = 0
             For Each obj In (doc.Objects)
                 Dim gh_com = TryCast(obj, GH_Component)
                 If gh_com IsNot Nothing Then
                     If gh_com.ComponentGuid = GuidsBase.Anemone04.OutOfCoreInput And ls Is Nothing Then
                         ls = CType(gh_com, LoopInput)
-                        counter += 1
                     End If
 
                     If gh_com.ComponentGuid = GuidsBase.Anemone04.OutOfCoreOutput And le Is Nothing Then
                         le = CType(gh_com, LoopOutput)
-                        counter += 1
                     End If
 
                     If Not ls Is Nothing And Not le Is Nothing Then Exit For
@@ -136,7 +130,6 @@ Public Class RunLoop
         End If
     End Sub
     Private Sub OpenInGH()
-        Dim serve = Instances.DocumentServer
         If doc Is Nothing = False Then
             For Each obj As IGH_DocumentObject In doc.Objects
                 Dim comp = TryCast(obj, GH_Component)
@@ -154,7 +147,7 @@ Public Class RunLoop
                 End If
             Next
             Dim cpy = GH_Document.DuplicateDocument(doc)
-            serve.AddDocument(cpy)
+            Instances.DocumentServer.AddDocument(cpy)
             Dim gh_can = Instances.ActiveCanvas
             If gh_can IsNot Nothing Then
                 gh_can.Document = cpy
@@ -230,12 +223,12 @@ Public Class RunLoop
         SafeStop.Restart()
 
         If UseTimer = False Then
-            Dim itter As Integer
-            If DA.GetData(0, itter) = False Then Return
+            Dim iterations As Integer
+            If DA.GetData(0, iterations) = False Then Return
             LoopData.Clear()
             RecordedData.Clear()
             MergeWithMap(LoopData, Me, InputMap)
-            For i As Integer = 0 To itter
+            For i As Integer = 0 To iterations
                 ls.LoopData.Clear()
                 le.LoopData.Clear()
                 ls.Counter = i
@@ -261,9 +254,9 @@ Public Class RunLoop
             Next
         Else
             If le.ExitLoop = False Or TimerCounter = 0 Then
-                Dim itter As Integer
-                If DA.GetData(0, itter) = False Then Return
-                If TimerCounter <= itter Then
+                Dim iterations As Integer
+                If DA.GetData(0, iterations) = False Then Return
+                If TimerCounter <= iterations Then
                     If TimerCounter = 0 Then
                         LoopData.Clear()
                         RecordedData.Clear()
@@ -284,7 +277,7 @@ Public Class RunLoop
                     End If
                     TimerCounter += 1
                     If (SafeStop.ElapsedMilliseconds > TimeOutVal) And (TimeOutVal <> 0) Then
-                        TimerCounter = itter + 1
+                        TimerCounter = iterations + 1
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Timeout value reached")
                     End If
                 End If
@@ -342,7 +335,7 @@ Public Class RunLoop
             'read from file and extract the contents
             Dim archive = New GH_Archive()
             If archive.ReadFromFile(filepath) Then
-                Dim flag = archive.ExtractObject(doc, "Definition")
+                archive.ExtractObject(doc, "Definition")
                 doc.DestroyProxySources()
             Else
                 doc = Nothing
@@ -389,7 +382,7 @@ Public Class RunLoop
                 Params.UnregisterInputParameter(Params.Input(i), True)
             Next
             For i As Integer = 2 To ls.Params.Output.Count - 1
-                If Not ls.Params.Output(i).NickName.Contains("<hidden>") Then
+                If Not ls.Params.Output(i).NickName.Contains(InvisibleNickName) Then
                     Dim param As New Param_GenericObject
                     param.Access = GH_ParamAccess.list
                     param.Name = ls.Params.Output(i).NickName
@@ -408,7 +401,7 @@ Public Class RunLoop
                 Params.UnregisterOutputParameter(Params.Output(i), True)
             Next
             For i As Integer = 2 To le.Params.Input.Count - 1
-                If Not le.Params.Input(i).NickName.Contains("<hidden>") Then
+                If Not le.Params.Input(i).NickName.Contains(InvisibleNickName) Then
                     Dim param As New Param_GenericObject
                     param.Access = GH_ParamAccess.list
                     param.Name = le.Params.Input(i).NickName
