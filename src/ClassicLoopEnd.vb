@@ -423,13 +423,13 @@ Public Class ClassicLoopEnd
   ''' </summary>
   Private Sub CopyTreeToStartParameter()
 
-    Dim mygoo = ls.LoopData
+    Dim loopData = ls.LoopData
 
-    mygoo.Clear()
+    loopData.Clear()
 
     If Not AnyData Is Nothing Then
 
-      mygoo.MergeStructure(AnyData)
+      loopData.MergeStructure(AnyData)
     End If
 
   End Sub

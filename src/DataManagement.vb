@@ -16,20 +16,19 @@ Module DataManagement
     ''' <remarks></remarks>
     Public Sub RecordData(ByRef Anydata As Grasshopper.Kernel.Data.GH_Structure(Of IGH_Goo), ByRef RecData As GH_Structure(Of IGH_Goo), Counter As Integer)
 
-        Dim ced As GH_Structure(Of IGH_Goo) = Nothing
         Dim pth, npth As GH_Path, di As Integer
 
 
         'duplicate data
-        ced = Anydata.Duplicate
+        Dim dataCopy As GH_Structure(Of IGH_Goo) = Anydata.Duplicate
 
         ' Puts the iteration counter right after the leading slot element. With Counter 7, path
         ' {2;5;1} becomes {2;7;5;1}, which keeps each iteration's data apart.
-        For i As Integer = 0 To ced.Paths.Count - 1
-            pth = New GH_Path(ced.Paths(i))
+        For i As Integer = 0 To dataCopy.Paths.Count - 1
+            pth = New GH_Path(dataCopy.Paths(i))
             ' Keeps an unchanged copy of the path, because the branch is read under its old path
             ' while pth gets rewritten.
-            npth = New GH_Path(ced.Paths(i))
+            npth = New GH_Path(dataCopy.Paths(i))
 
             di = pth.Dimension(0)
             pth = pth.CullFirstElement
@@ -37,11 +36,11 @@ Module DataManagement
             pth = pth.PrependElement(di)
 
 
-            If Not IsNothing(ced) Then
+            If Not IsNothing(dataCopy) Then
                 ' A path that already exists is skipped, so recording the same counter twice adds
                 ' nothing.
                 If Not RecData.PathExists(pth) Then
-                    RecData.AppendRange(ced.Branch(npth), pth)
+                    RecData.AppendRange(dataCopy.Branch(npth), pth)
                 End If
             End If
 

@@ -15,8 +15,8 @@ Public Module Naming
             Dim nickName = params.Output(i).NickName
             If nickName.Length > 0 AndAlso nickName.Chars(0) = "D" Then
                 nickName = nickName.Remove(0, 1)
-                Dim tryIter As Integer = 0
-                If Integer.TryParse(nickName, tryIter) Then
+                Dim number As Integer = 0
+                If Integer.TryParse(nickName, number) Then
                     params.Output(i).NickName = "D" & (i - first)
                 End If
             End If
@@ -34,8 +34,8 @@ Public Module Naming
             Dim nickName = params.Input(i).NickName
             If nickName.Length > 0 AndAlso nickName.Chars(0) = "D" Then
                 nickName = nickName.Remove(0, 1)
-                Dim tryIter As Integer = 0
-                If Integer.TryParse(nickName, tryIter) Then
+                Dim number As Integer = 0
+                If Integer.TryParse(nickName, number) Then
                     params.Input(i).NickName = "D" & (i - first)
                 End If
             End If

@@ -243,9 +243,9 @@ Public Class loopEnd_OBSOLETE_01
         End If
         If gtGuids.Count = 1 Then
             For i As Integer = 0 To doc.Objects.Count - 1
-                Dim guid As IGH_DocumentObject = doc.Objects(i)
-                If gtGuids.Contains(guid.InstanceGuid) Then
-                    ls = TryCast(guid, loopStart_OBSOLETE_01)
+                Dim obj As IGH_DocumentObject = doc.Objects(i)
+                If gtGuids.Contains(obj.InstanceGuid) Then
+                    ls = TryCast(obj, loopStart_OBSOLETE_01)
                     Exit For
                 End If
             Next i
