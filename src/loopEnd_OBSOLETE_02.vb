@@ -217,7 +217,6 @@ Public Class loopEnd_OBSOLETE_02
         'record sorting
         If recchk Then
 
-            temp = Nothing
             temp = AnyData.Duplicate
             For i = 0 To temp.Paths.Count - 1
                 ' Each recorded path is rewritten as {stream; pass; rest}. For example,
@@ -340,30 +339,30 @@ Public Class loopEnd_OBSOLETE_02
 
     Private Sub dispatchInputData(ByRef struct As GH_Structure(Of IGH_Goo), ByRef da As IGH_DataAccess, firstInd As Integer)
 
-        Dim tempVar As New GH_Structure(Of IGH_Goo)
-        Dim counter As Integer = 0
+        Dim strOut As New GH_Structure(Of IGH_Goo)
+        Dim curInd As Integer = 0
 
         For p = 0 To struct.PathCount - 1
-            Dim gp, hi As GH_Path
+            Dim gp, curPath As GH_Path
             gp = New GH_Path(struct.Paths(p))
-            hi = New GH_Path(gp)
+            curPath = New GH_Path(gp)
 
-            'Make sure the counter is correct.
-            If hi.Dimension(0) = counter = False And p > 0 Then
-                da.SetDataTree(firstInd + counter, tempVar)
-                counter = hi.Dimension(0)
-                tempVar.Clear()
+            'Make sure the index is correct.
+            If curPath.Dimension(0) = curInd = False And p > 0 Then
+                da.SetDataTree(firstInd + curInd, strOut)
+                curInd = curPath.Dimension(0)
+                strOut.Clear()
             End If
 
             'Only modify the copy of the original path.
             gp = gp.CullFirstElement
 
-            tempVar.AppendRange(struct.Branch(hi), gp)
+            strOut.AppendRange(struct.Branch(curPath), gp)
 
             ' The last group is flushed here. An empty structure never reaches this line, so
             ' no output is set.
             If p = struct.PathCount - 1 Then
-                da.SetDataTree(firstInd + counter, tempVar)
+                da.SetDataTree(firstInd + curInd, strOut)
             End If
         Next
 
@@ -426,8 +425,7 @@ Public Class loopEnd_OBSOLETE_02
             ' and SolveInstance returns at the next check with no message.
             If Params.Input(0).Sources(0).Name = ">>>" Then
                 Dim obj As IGH_DocumentObject = Params.Input(0).Sources(0).Attributes.Parent.DocObject
-                Dim loopBegin As loopStart_OBSOLETE_02 = TryCast(obj, loopStart_OBSOLETE_02)
-                ls = loopBegin
+                ls = TryCast(obj, loopStart_OBSOLETE_02)
             End If
         End If
     End Sub
@@ -497,8 +495,7 @@ Public Class loopEnd_OBSOLETE_02
             If param.NickName = String.Empty Then
                 ' The name comes from the input count, not from i. With 4 inputs, an unnamed
                 ' parameter becomes D1/Data_1.
-                Dim name = "D" & Params.Input.Count - 3
-                param.NickName = name
+                param.NickName = "D" & Params.Input.Count - 3
                 param.Name = "Data_" & Params.Input.Count - 3
             End If
 
@@ -547,11 +544,11 @@ Public Class loopEndAttributes_OBSOLETE_02
 
     Public Overrides Function RespondToMouseDoubleClick(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
         If MyBase.ContentBox.Contains(e.CanvasLocation) Then
-            Dim mine As loopEnd_OBSOLETE_02 = DirectCast(Owner, loopEnd_OBSOLETE_02)
+            Dim loopEnd As loopEnd_OBSOLETE_02 = DirectCast(Owner, loopEnd_OBSOLETE_02)
             ' Only a double-click inside the content box toggles pause. Clicks elsewhere on
             ' the component are ignored.
-            mine.pause = Not mine.pause
-            mine.ExpireSolution(True)
+            loopEnd.pause = Not loopEnd.pause
+            loopEnd.ExpireSolution(True)
             Return GH_ObjectResponse.Handled
         End If
         Return GH_ObjectResponse.Ignore

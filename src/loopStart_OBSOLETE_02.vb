@@ -95,11 +95,11 @@ Public Class loopStart_OBSOLETE_02
 			
 		Else
 			
-			Dim Trig As GH_Structure(Of IGH_Goo) = Nothing
-			DA.GetDataTree(0, Trig)
+			Dim loopData As GH_Structure(Of IGH_Goo) = Nothing
+			DA.GetDataTree(0, loopData)
 			
-			If Trig IsNot Nothing Then
-				dispatchInputData(Trig, DA, 2)
+			If loopData IsNot Nothing Then
+				dispatchInputData(loopData, DA, 2)
 			End If
 		End If
 
@@ -112,8 +112,8 @@ Public Class loopStart_OBSOLETE_02
 	
 	Private Sub dispatchInputData(ByRef struct As GH_Structure(Of IGH_Goo), ByRef da As IGH_DataAccess, ByVal firstInd As Integer)
 		
-		Dim hypStruct As New GH_Structure(Of IGH_Goo)
-		Dim oldPath As Integer = If(struct.PathCount > 0, struct.Paths(0).Dimension(0), 0)
+		Dim strOut As New GH_Structure(Of IGH_Goo)
+		Dim curInd As Integer = If(struct.PathCount > 0, struct.Paths(0).Dimension(0), 0)
 	
 		For I As Integer = 0 To struct.PathCount - 1
 			Dim path As New GH_Path(struct.Paths(I))
@@ -122,21 +122,21 @@ Public Class loopStart_OBSOLETE_02
 			' A change in the first path element means a new data output begins. The group
 			' collected so far goes to output firstInd plus that element, and the group starts
 			' over.
-			If simplePath.Dimension(0) <> oldPath And I > 0 Then
-				da.SetDataTree((firstInd + oldPath), hypStruct)
-				oldPath = simplePath.Dimension(0)
-				hypStruct.Clear()
+			If simplePath.Dimension(0) <> curInd And I > 0 Then
+				da.SetDataTree((firstInd + curInd), strOut)
+				curInd = simplePath.Dimension(0)
+				strOut.Clear()
 			End If
 				
 			' The first element picks the output, so it is dropped. Example: branch {1;0;2} goes
 			' to output 3 as {0;2} when firstInd is 2.
 			path = path.CullFirstElement()
 			
-			hypStruct.AppendRange(struct.Branch(simplePath), path)
+			strOut.AppendRange(struct.Branch(simplePath), path)
 			
 			' The last group has no following path to flush it, so it is written here.
 			If I = struct.PathCount - 1 Then
-				da.SetDataTree((firstInd + oldPath), hypStruct)
+				da.SetDataTree((firstInd + curInd), strOut)
 			End If			
 		Next
 	End Sub
@@ -218,8 +218,7 @@ Public Class loopStart_OBSOLETE_02
 		For i As Integer = 3 To Params.Input.Count - 1
 			Dim p As IGH_Param = Params.Input(i)
 			If p.NickName = String.Empty Then
-				Dim letter As String = "D" + (Params.Input.Count - 4).ToString()
-				p.NickName = letter
+				p.NickName = "D" + (Params.Input.Count - 4).ToString()
 				p.Name = "Data_" + (Params.Input.Count - 4).ToString()
 			End If
 			
