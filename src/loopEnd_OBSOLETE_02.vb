@@ -465,15 +465,13 @@ Public Class loopEnd_OBSOLETE_02
 
     Public Function CreateParameter(side As GH_ParameterSide, index As Integer) As IGH_Param _
       Implements IGH_VariableParameterComponent.CreateParameter
-        Dim Dparam As New Param_GenericObject()
         ' Outputs sit two places behind inputs because of "<<<" and Exit. Input 3 therefore
         ' pairs with output 1.
-        Params.RegisterOutputParam(Dparam, index - 2)
+        Params.RegisterOutputParam(New Param_GenericObject(), index - 2)
 
-        Dim Uparam As New Param_GenericObject() With {
+        Return New Param_GenericObject() With {
             .NickName = String.Empty
             }
-        Return Uparam
     End Function
 
     Public Function DestroyParameter(side As GH_ParameterSide, index As Integer) As Boolean _
